@@ -80,6 +80,7 @@ Public Class Frm_更新服務員
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+        If CheckBlackName(CompanyNameA) OrElse IsDisposed Then Exit Sub
         下載更新()
     End Sub
 
@@ -392,7 +393,7 @@ Public Class Frm_更新服務員
         Dim NameArray As String()
 
         Try
-            wc.DownloadFile("http://vendor.example/download/Upinfo/BlackName.txt", TempPath & "BlackName.txt")
+            wc.DownloadFile(My.Settings.BlackNameUrl, TempPath & "BlackName.txt")
             wc = Nothing
             NameArray = File.ReadAllLines(TempPath & "BlackName.txt", System.Text.Encoding.UTF8)
             For Each lineofText In NameArray

@@ -103,10 +103,34 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Sub TheWarrantyCheckStopsTheUpdateBeforeAnyDownload()
+        ' 清單拒絕這家公司時視窗留著；取不到清單時，錯誤路徑關閉視窗。兩者都不下載。
+        Using Blacklist As New FileServer(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "www"))
+            For Each Refusal In {("BlackName.txt", False, "訊息: 抱歉，您已經過了保固期"), ("none.txt", True, "訊息: 更新遇到例外狀況")}
+                旭麗更新服務員.My.MySettings.Default("BlackNameUrl") = Blacklist.Url & Refusal.Item1
+                Using Updater = NewUpdater("MainApp,1.0.002,http://127.0.0.1/MainApp.gz")
+                    Updater.Show()
+                    Updater.Button2.PerformClick()
+                    Assert.Equal(Refusal.Item2, Updater.IsDisposed)
+                    Assert.Empty(Updater.ListBox1.Items)
+                End Using
+                Assert.Contains(Closer.Messages, Function(M) M.StartsWith(Refusal.Item3))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Sub ShowProcessFindsARunningProgramAndCloseProcessEndsIt()
         File.Copy("/bin/sleep", Path.Combine(Folder, "sleeper"))
         Using Sleeper = Process.Start(Path.Combine(Folder, "sleeper"), "30")
-            Assert.Equal(Sleeper.Id, ShowProcess("sleeper"))
+            ' 剛啟動的程序要等 exec 之後才有自己的名稱。
+            Dim Found = 0
+            For Wait = 1 To 50
+                Found = ShowProcess("sleeper")
+                If Found <> 0 Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Equal(Sleeper.Id, Found)
             CloseProcess(Sleeper.Id)
             Assert.True(Sleeper.HasExited)
         End Using
@@ -115,13 +139,16 @@ Public Class UpdateTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' 等重新啟動的 MainApp 自己結束。
-        For Wait = 1 To 50
-            If ShowProcess("MainApp") = 0 Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
         Closer.Dispose()
         Server.Dispose()
+        ' 等重新啟動的 MainApp 自己結束；Mono 列舉程序時剛好有程序結束會丟出 InvalidOperationException。
+        For Wait = 1 To 50
+            Try
+                If ShowProcess("MainApp") = 0 Then Exit For
+            Catch ex As InvalidOperationException
+            End Try
+            Threading.Thread.Sleep(100)
+        Next
         Directory.Delete(Folder, True)
         File.Delete(Path.Combine(UpdaterFolder, "MainApp.exe"))
     End Sub

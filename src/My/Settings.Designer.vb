@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://vendor.example/download/Upinfo/BlackName.txt")>  _
+        Public ReadOnly Property BlackNameUrl() As String
+            Get
+                Return CType(Me("BlackNameUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
