@@ -124,13 +124,8 @@ Public Class UpdateTests
         File.Copy("/bin/sleep", Path.Combine(Folder, "sleeper"))
         Using Sleeper = Process.Start(Path.Combine(Folder, "sleeper"), "30")
             ' 剛啟動的程序要等 exec 之後才有自己的名稱。
-            Dim Found = 0
-            For Wait = 1 To 50
-                Found = ShowProcess("sleeper")
-                If Found <> 0 Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.Equal(Sleeper.Id, Found)
+            WaitUntil(Function() ShowProcess("sleeper") <> 0)
+            Assert.Equal(Sleeper.Id, ShowProcess("sleeper"))
             CloseProcess(Sleeper.Id)
             Assert.True(Sleeper.HasExited)
         End Using
@@ -138,17 +133,25 @@ Public Class UpdateTests
         CloseProcess(0)
     End Sub
 
+    ' 每 100 毫秒試一次，最多五秒。
+    Private Shared Sub WaitUntil(Done As Func(Of Boolean))
+        For Wait = 1 To 50
+            If Done() Then Exit Sub
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Closer.Dispose()
         Server.Dispose()
         ' 等重新啟動的 MainApp 自己結束；Mono 列舉程序時剛好有程序結束會丟出 InvalidOperationException。
-        For Wait = 1 To 50
-            Try
-                If ShowProcess("MainApp") = 0 Then Exit For
-            Catch ex As InvalidOperationException
-            End Try
-            Threading.Thread.Sleep(100)
-        Next
+        WaitUntil(Function()
+                      Try
+                          Return ShowProcess("MainApp") = 0
+                      Catch ex As InvalidOperationException
+                          Return False
+                      End Try
+                  End Function)
         Directory.Delete(Folder, True)
         File.Delete(Path.Combine(UpdaterFolder, "MainApp.exe"))
     End Sub
