@@ -137,7 +137,8 @@ Public Class Frm_更新服務員
                     .Add("更新失敗，請連繫原廠。")
                     Exit Sub
                 End If
-                If VersionInfo2 > VersionInfo1 Then
+                Dim NewVersion As Version = Nothing
+                If Version.TryParse(VersionInfo2, NewVersion) AndAlso NewVersion > New Version(VersionInfo1) Then
                     .Add("搜尋到有新版本。")
                     Button2.Enabled = False
                     Panel1.Visible = True

@@ -18,6 +18,8 @@ Module M001_更新服務員
         Else
             If UCase(Left(FT, 1)) < "C" Or UCase(Left(FT, 1)) > "Z" Then
                 MsgBox("路徑錯誤: " + vbCrLf + FT)
+                CheckPath = ""
+                Exit Function
             Else
                 '修正兩個以上\\替換成一個\
                 FT = Replace(FT, "\\", "\")

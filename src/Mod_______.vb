@@ -26,7 +26,7 @@ Module Mod關閉執行中程式
             p.Kill()
             ' Blocks until the killed process has fully exited.
             p.WaitForExit()
-        Catch ex As System.NullReferenceException
+        Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
     End Sub

@@ -43,7 +43,13 @@ Public Class ZipUtility
                 ' file gives ReDim buffer(-1), an empty array.
                 ReDim buffer(CInt(sourceStream.Length - 1))
 
-                Dim checkCounter As Integer = sourceStream.Read(buffer, 0, buffer.Length)
+                ' Read may return fewer bytes than asked, so read until the buffer is full or the file ends.
+                Dim checkCounter As Integer = 0
+                Dim readCount As Integer
+                Do
+                    readCount = sourceStream.Read(buffer, checkCounter, buffer.Length - checkCounter)
+                    checkCounter += readCount
+                Loop While readCount > 0 AndAlso checkCounter < buffer.Length
 
                 ' FileMode.Create truncates any existing destination file.
                 Dim destinationStream As New FileStream(destinationFile, FileMode.Create, FileAccess.Write)
@@ -53,7 +59,7 @@ Public Class ZipUtility
                     ' destinationStream, which stays open until the outer Using closes it.
                     Dim output As New GZipStream(destinationStream, CompressionMode.Compress, True)
                     Using output
-                        output.Write(buffer, 0, buffer.Length)
+                        output.Write(buffer, 0, checkCounter)
                     End Using
                 End Using
             End Using
@@ -78,7 +84,7 @@ Public Class ZipUtility
         buffer = Nothing
 
         Try
-            Dim sourceStream As New System.IO.FileStream(sourceFile, IO.FileMode.Open)
+            Dim sourceStream As New System.IO.FileStream(sourceFile, IO.FileMode.Open, IO.FileAccess.Read)
             Using sourceStream
                 Dim output As New GZipStream(sourceStream, CompressionMode.Decompress, True)
 

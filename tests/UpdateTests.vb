@@ -53,6 +53,12 @@ Public Class UpdateTests
             Assert.Equal("沒有新版本，您目前的版本已經是最新的了。", LastLine(Updater))
             Assert.True(Updater.Button2.Enabled)
         End Using
+        ' 版本號碼逐段比較：已安裝 2.9.000（xunit.core.dll）時，2.10.000 是新版本。
+        Using Updater = NewUpdater("MainApp,2.10.000,http://127.0.0.1/MainApp.gz")
+            GetType(Frm_更新服務員).GetField("ExeFilePathName", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Updater, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xunit.core.dll"))
+            Updater.下載更新()
+            Assert.Equal("搜尋到有新版本。", LastLine(Updater))
+        End Using
         Using Updater = NewUpdater("MainApp,1.0.002")
             Updater.下載更新()
             Assert.Contains("記錄檔內容錯誤。", Closer.Messages)
@@ -128,6 +134,8 @@ Public Class UpdateTests
             Assert.Equal(Sleeper.Id, ShowProcess("sleeper"))
             CloseProcess(Sleeper.Id)
             Assert.True(Sleeper.HasExited)
+            ' 程序在找到與關閉之間自己結束了：關閉不丟出例外。
+            CloseProcess(Sleeper.Id)
         End Using
         Assert.Equal(0, ShowProcess("sleeper"))
         CloseProcess(0)

@@ -14,6 +14,11 @@ Public Class ZipUtilityTests
         Zip.CompressFile(Path.Combine(Folder, "a.txt"), Path.Combine(Folder, "a.gz"))
         Zip.DecompressFile(Path.Combine(Folder, "a.gz"), Path.Combine(Folder, "b.txt"))
         Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Folder, "b.txt")))
+        ' 解壓縮只需要讀取：另一個只允許讀取的讀者開著壓縮檔時也能解開。
+        Using Reader As New FileStream(Path.Combine(Folder, "a.gz"), FileMode.Open, FileAccess.Read, FileShare.Read)
+            Zip.DecompressFile(Path.Combine(Folder, "a.gz"), Path.Combine(Folder, "c.txt"))
+        End Using
+        Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Folder, "c.txt")))
     End Sub
 
     <Fact>
