@@ -86,7 +86,6 @@ Public Class Frm_更新服務員
 
     Sub 下載更新()
         Panel1.Visible = False
-        Dim Status As Boolean = False
         Dim Message As String = ""
         With ListBox1.Items
             Try
@@ -288,7 +287,6 @@ Public Class Frm_更新服務員
         Try
             Using sr As StreamReader = File.OpenText(destinationFileName)
                 Dim s As String
-                Dim Count As Integer = 0
                 s = sr.ReadLine()
                 While Not s Is Nothing
                     Dim args() As String = Split(s, ",")
@@ -301,7 +299,6 @@ Public Class Frm_更新服務員
                         Me.Close()
                         Exit Sub
                     End Try
-                    Count = Count + 1
                     s = sr.ReadLine()
                 End While
             End Using
@@ -341,13 +338,7 @@ Public Class Frm_更新服務員
                     File.Delete(SourceFile)
                 End If
 
-                DestinationFile = ""
-                SourceFile = ""
-                Status = ""
-
             Catch ex As Exception
-                If File.Exists(SourceFile) Then
-                End If
                 Status = "解壓縮檔案過程中發生錯誤!" & Environment.NewLine & ex.Message
             End Try
         Else
@@ -427,7 +418,6 @@ Public Class Frm_更新服務員
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Try
             Message = ""
-            Dim Status As Boolean = False
             Application.DoEvents()
             If My.Computer.Network.IsAvailable Then
                 Return True

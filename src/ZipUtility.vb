@@ -34,8 +34,6 @@ Public Class ZipUtility
 
         Dim buffer As Byte()
 
-        buffer = Nothing
-
         Try
             Dim sourceStream As New FileStream(sourceFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             Using sourceStream
@@ -78,10 +76,6 @@ Public Class ZipUtility
         If Not System.IO.File.Exists(sourceFile) Then
             Throw New System.IO.FileNotFoundException()
         End If
-
-        Dim buffer As Byte()
-
-        buffer = Nothing
 
         Try
             Dim sourceStream As New System.IO.FileStream(sourceFile, IO.FileMode.Open, IO.FileAccess.Read)
