@@ -4,8 +4,8 @@ Imports System.Net
 Public Class Frm_更新服務員
     Dim DownloadUrl As String
     Dim destinationFileName As String
-    Dim VersionInfo1 As String = ""
-    Dim VersionInfo2 As String = ""
+    Dim InstalledVersion As String = ""
+    Dim ServerVersion As String = ""
     Dim NewFileDownloadPath As String = ""
     Dim DownLoadCompressFile As String
     Dim PublicPath As String = ""
@@ -15,8 +15,8 @@ Public Class Frm_更新服務員
     Dim AllSpecialDirectory(7) As EverySpecialDirectory
     Dim CompanyNameA As String
     Dim ProgramName As String
-    Dim AppExeName1 As String = ""
-    Dim AppExeName As String = AppExeName1 & ".exe"
+    Dim AppName As String = ""
+    Dim AppExeName As String = AppName & ".exe"
 
     Private Sub Frm_PWS更新服務員_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim Step1 As Int16 = 0
@@ -47,8 +47,8 @@ Public Class Frm_更新服務員
                 PublicPath = CheckPath(args(0).Trim)
                 DownloadUrl = args(1).Trim
                 CompanyNameA = args(2).Trim
-                AppExeName1 = args(4).Trim
-                AppExeName = AppExeName1 & ".exe"
+                AppName = args(4).Trim
+                AppExeName = AppName & ".exe"
                 Step1 = 5
             Catch ex As Exception
                 MsgBox("參數錯誤。")
@@ -90,8 +90,8 @@ Public Class Frm_更新服務員
         With ListBox1.Items
             Try
                 .Clear()
-                VersionInfo2 = ""
-                VersionInfo1 = ""
+                ServerVersion = ""
+                InstalledVersion = ""
                 .Add("目前公用路徑: " & PublicPath)
                 Application.DoEvents()
                 ' 建立 WebClient的新實體。
@@ -129,15 +129,15 @@ Public Class Frm_更新服務員
                 解析記錄檔()
                 DownLoadCompressFile = Path.GetFileNameWithoutExtension(NewFileDownloadPath)
 
-                VersionInfo1 = 取得應用程式版本號碼(ExeFilePathName)
+                InstalledVersion = 取得應用程式版本號碼(ExeFilePathName)
 
-                If VersionInfo1 = "" Then
+                If InstalledVersion = "" Then
                     Beep()
                     .Add("更新失敗，請連繫原廠。")
                     Exit Sub
                 End If
                 Dim NewVersion As Version = Nothing
-                If Version.TryParse(VersionInfo2, NewVersion) AndAlso NewVersion > New Version(VersionInfo1) Then
+                If Version.TryParse(ServerVersion, NewVersion) AndAlso NewVersion > New Version(InstalledVersion) Then
                     .Add("搜尋到有新版本。")
                     Button2.Enabled = False
                     Panel1.Visible = True
@@ -213,7 +213,7 @@ Public Class Frm_更新服務員
 
                 Dim PID As Integer
                 Do
-                    PID = ShowProcess(AppExeName1)
+                    PID = ShowProcess(AppName)
                     If PID = 0 Then
                         Exit Do
                     End If
@@ -222,7 +222,7 @@ Public Class Frm_更新服務員
                     Application.DoEvents()
                 Loop
 
-                .Add("正在複製檔案。" & AppExeName1)
+                .Add("正在複製檔案。" & AppName)
                 ListBox1.SelectedIndex = .Count - 1
                 .Add("複製到 " & PublicPath & AppExeName)
                 ListBox1.SelectedIndex = .Count - 1
@@ -292,7 +292,7 @@ Public Class Frm_更新服務員
                     Dim args() As String = Split(s, ",")
                     Try
                         ProgramName = args(0).Trim
-                        VersionInfo2 = args(1).Trim
+                        ServerVersion = args(1).Trim
                         NewFileDownloadPath = args(2).Trim
                     Catch ex As Exception
                         MsgBox("記錄檔內容錯誤。")

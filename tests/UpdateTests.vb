@@ -28,7 +28,7 @@ Public Class UpdateTests
         Dim Fields As New Dictionary(Of String, Object) From {
             {"m_ZipUtility", New ZipUtility}, {"PublicPath", CheckPath(PublicFolder.Replace("/", "\"))},
             {"DownloadUrl", Server.Url & "info.txt"}, {"CompanyNameA", "ACME"},
-            {"AppExeName1", "MainApp"}, {"AppExeName", "MainApp.exe"}, {"TempPath", TempFolder & "\"},
+            {"AppName", "MainApp"}, {"AppExeName", "MainApp.exe"}, {"TempPath", TempFolder & "\"},
             {"destinationFileName", TempFolder & "\LabPrintinfo.txt"},
             {"ExeFilePathName", Path.Combine(UpdaterFolder, "MainApp.exe")}}
         For Each Field In Fields
